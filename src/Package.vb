@@ -133,7 +133,7 @@ Imports UPSRatingTool.UPSRatingService
             If IsNothing(Value) OrElse Value < 0 Then
                 Me.m_Length = 0
             Else
-                Me.m_Length = CDec(Decimal.Round(Value, 2))
+                Me.m_Length = CDec(Decimal.Round(CDec(Value), 2))
             End If
         End Set
     End Property
@@ -146,7 +146,7 @@ Imports UPSRatingTool.UPSRatingService
             If IsNothing(Value) OrElse Value < 0 Then
                 Me.m_Width = 0
             Else
-                Me.m_Width = CDec(Decimal.Round(Value, 2))
+                Me.m_Width = CDec(Decimal.Round(CDec(Value), 2))
             End If
         End Set
     End Property
@@ -159,7 +159,7 @@ Imports UPSRatingTool.UPSRatingService
             If IsNothing(Value) OrElse Value < 0 Then
                 Me.m_Height = 0
             Else
-                Me.m_Height = CDec(Decimal.Round(Value, 2))
+                Me.m_Height = CDec(Decimal.Round(CDec(Value), 2))
             End If
         End Set
     End Property

@@ -264,9 +264,9 @@ Friend Class UpsRateClient
         Then
             theToolkit.Buffer.Append("<OnCallAir>")
             theToolkit.Buffer.Append("<Schedule>")
-            theToolkit.Buffer.Append("<PickupDay>" & theRatingRecord.ShipmentServiceOptions.OnCallAirInformation.DayOfWeekString() & _
+            theToolkit.Buffer.Append("<PickupDay>" & theRatingRecord.ShipmentServiceOptions.OnCallAirInformation.GetPickupDayCode() & _
                 "</PickupDay>")
-            theToolkit.Buffer.Append("<Method>" & theRatingRecord.ShipmentServiceOptions.OnCallAirInformation.MethodToInformDriver() _
+            theToolkit.Buffer.Append("<Method>" & theRatingRecord.ShipmentServiceOptions.OnCallAirInformation.GetMethodCode() _
             & "</Method>")
             theToolkit.Buffer.Append("</Schedule>")
             theToolkit.Buffer.Append("</OnCallAir>")
