@@ -1,4 +1,4 @@
-Class ProxySettings
+Public Class ProxySettings
     Dim m_ProxyEnabled As Boolean = False
     Dim m_ProxyID As String = ""
     Dim m_ProxyPassword As String = ""

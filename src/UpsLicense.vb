@@ -1,4 +1,4 @@
-Class UpsLicense
+Public Class UpsLicense
     Dim m_UserID As String = ""
     Dim m_AccessLicenseNumber As String = ""
     Dim m_Password As String = ""

@@ -1,13 +1,20 @@
 Imports System.Xml
 
 ''' <summary>
-''' Builds a rating request, posts it to _toURL and reads the reply, either for one service
+''' Builds a rating request, posts it to RateURL() and reads the reply, either for one service
 ''' (RequestRate) or for all services (RequestRateShop). Problems found in validation, in the reply
 ''' status or during extraction are reported through IsError and the returned object's error fields.
 ''' </summary>
 Friend Class UpsRateClient
     Private Const _toURL As String = "https://www.ups.com/ups.app/xml/Rate"
     Private Const _toolName As String = "UPS RATING SERVICE"
+
+    ''' <summary>
+    ''' _toURL, unless the environment variable UPS_RATE_URL names another address.
+    ''' </summary>
+    Private Shared Function RateURL() As String
+        Return If(Environment.GetEnvironmentVariable("UPS_RATE_URL"), _toURL)
+    End Function
 
 #Region " PRIVATE METHODS "
     ''' <summary>
@@ -379,7 +386,7 @@ Friend Class UpsRateClient
             BuildRateRequestXMLString(theRatingRecord, theCredentialSet, ubrToolkit, requestOption, theRequestOption)
 
             'SEND THE DOCUMENT TO UPS AND GET A RESPONSE
-            RatingHelpers.PostUpsRequest(ubrToolkit, _toURL)
+            RatingHelpers.PostUpsRequest(ubrToolkit, RateURL())
 
             'ASSIGN THE RESPONSE STATUS AND ANY WARNING
             AssignResponseStatus(ubrToolkit, theRateResponse._warningMessage)
@@ -609,7 +616,7 @@ Friend Class UpsRateClient
             BuildRateRequestXMLString(theRatingRecord, theCredentialSet, ubrToolkit, theServiceCode, theRequestOption)
 
             'EXECUTE A RATE REQUEST AGAINST UPS XML SERVER
-            RatingHelpers.PostUpsRequest(ubrToolkit, _toURL)
+            RatingHelpers.PostUpsRequest(ubrToolkit, RateURL())
 
             'ASSIGN THE RESPONSE STATUS AND ANY WARNING
             AssignResponseStatus(ubrToolkit, theRateShopResponse._warningMessage)
