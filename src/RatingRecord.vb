@@ -191,12 +191,6 @@ Imports UPSRatingTool.UPSRatingService
 
 
     Friend Function ValidateForRating(ByRef IsNotValidReason As String) As Boolean
-        m_Consignee.EscapeFields()
-        m_Shipper.EscapeFields()
-        RatingHelpers.EscapeXml(m_Shipper.UPSAccountNumber)
-
-        m_AltShipFromData.EscapeFields()
-
         If m_Shipper.CountryCode = "" Then
             IsNotValidReason = "SHIPPER COUNTRY CODE IS REQUIRED"
         ElseIf m_Consignee.CountryCode = "" Then

@@ -37,10 +37,6 @@ Public Class UpsLicense
     End Property
 
     Friend Function Validate(ByRef IsNotValidReason As String) As Boolean
-        RatingHelpers.EscapeXml(m_UserID)
-        RatingHelpers.EscapeXml(m_Password)
-        RatingHelpers.EscapeXml(m_AccessLicenseNumber)
-
         If m_UserID = "" Then
             IsNotValidReason = "INVALID UPS USER ID IN LICENSE OBJECT"
         ElseIf m_AccessLicenseNumber = "" Then

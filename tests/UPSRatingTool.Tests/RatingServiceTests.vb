@@ -114,6 +114,25 @@ Public Class RatingServiceTests
     End Sub
 
     <Fact>
+    Public Sub MarkupIsEscapedOnceAndTheCallersObjectsKeepTheirValues()
+        Dim record As RatingRecord = DomesticRecord()
+        record.ConsigneeInformation.City = "A & <B"
+        record.ShipperInformation.UPSAccountNumber = "AB&<1"
+        Dim license As UpsLicense = Credentials()
+        license.UPSPassword = "p&<ss"
+
+        Dim rate As RateResponse = UnlockedService().RequestRate(license, record, UPSRatingService.Services.Ground)
+
+        Assert.True(rate.TransactionSuccessful, rate.TransactionErrorMessage)
+        Assert.Contains("<City>A &amp; &lt;B</City>", rate.RequestXMLDoc)
+        Assert.Contains("<ShipperNumber>AB&amp;&lt;1</ShipperNumber>", rate.RequestXMLDoc)
+        Assert.Contains("<Password>p&amp;&lt;ss</Password>", rate.RequestXMLDoc)
+        Assert.Equal("A & <B", record.ConsigneeInformation.City)
+        Assert.Equal("AB&<1", record.ShipperInformation.UPSAccountNumber)
+        Assert.Equal("p&<ss", license.UPSPassword)
+    End Sub
+
+    <Fact>
     Public Sub LockedToolRefusesAndPostsNothing()
         Dim locked As New UPSRatingService
         Dim rate As RateResponse = locked.RequestRate(Credentials(), DomesticRecord(), UPSRatingService.Services.Ground)
