@@ -9,9 +9,8 @@ Imports UPSRatingTool.UPSRatingService
 Public Class _AddressBase
 
     ''' <summary>
-    ''' Escapes the stored values in place. A second call escapes again, turning "&amp;" into
-    ''' "&amp;amp;amp;". It writes the fields directly; passing an escaped value back through a
-    ''' setter would upper-case the entity to "&amp;AMP;".
+    ''' Escapes the stored values in place. Rating does not call it: the request escapes each
+    ''' value once as it writes it, and the stored values stay as they were set.
     ''' </summary>
     Friend Sub EscapeFields()
 
