@@ -74,7 +74,7 @@ Public Class UpsRateServer
     ''' The reply to a posted body: the AccessRequest document followed by the
     ''' RatingServiceSelectionRequest document, each with its own declaration.
     ''' </summary>
-    Public Shared Function Answer(ByVal body As String) As XElement
+    Private Shared Function Answer(ByVal body As String) As XElement
         Dim parts As String() = body.Split(New String() {"<?xml"}, StringSplitOptions.RemoveEmptyEntries)
         Dim access As New XmlDocument, request As New XmlDocument
         access.LoadXml("<?xml" & parts(0))
