@@ -123,30 +123,31 @@ Public Class UpsRateServer
                                 </RatingServiceSelectionResponse>
         For Each code As String In quoted
             Dim rate = Rates(code)
-            Dim transport As Decimal = billed.Sum(Function(w) rate.Base + rate.PerPound * w)
+            Dim packageTransport As Decimal() = billed.Select(Function(w) rate.Base + rate.PerPound * w).ToArray()
+            Dim transport As Decimal = packageTransport.Sum()
+            Dim total As Decimal = transport + shipmentOptions
             Dim shipped As XElement = <RatedShipment>
                                           <Service><Code><%= code %></Code></Service>
                                           <%= If(warning = "", Nothing, <RatedShipmentWarning><%= warning.Trim() %></RatedShipmentWarning>) %>
                                           <%= Weight("BillingWeight", billed.Sum()) %>
                                           <%= Money("TransportationCharges", transport) %>
                                           <%= Money("ServiceOptionsCharges", shipmentOptions) %>
-                                          <%= Money("TotalCharges", transport + shipmentOptions) %>
+                                          <%= Money("TotalCharges", total) %>
                                           <GuaranteedDaysToDelivery><%= rate.Days %></GuaranteedDaysToDelivery>
                                           <ScheduledDeliveryTime><%= rate.Time %></ScheduledDeliveryTime>
                                       </RatedShipment>
             For i As Integer = 0 To packages.Count - 1
-                Dim packageTransport As Decimal = rate.Base + rate.PerPound * billed(i)
                 shipped.Add(<RatedPackage>
-                                <%= Money("TransportationCharges", packageTransport) %>
+                                <%= Money("TransportationCharges", packageTransport(i)) %>
                                 <%= Money("ServiceOptionsCharges", options(i)) %>
-                                <%= Money("TotalCharges", packageTransport + options(i)) %>
+                                <%= Money("TotalCharges", packageTransport(i) + options(i)) %>
                                 <Weight><%= Text(packages(i), "PackageWeight/Weight") %></Weight>
                                 <%= Weight("BillingWeight", billed(i)) %>
                             </RatedPackage>)
             Next
             If negotiated Then
                 shipped.Add(<NegotiatedRates><NetSummaryCharges>
-                                <%= Money("GrandTotal", Math.Round((transport + shipmentOptions) * NegotiatedShare, 2)) %>
+                                <%= Money("GrandTotal", Math.Round(total * NegotiatedShare, 2)) %>
                             </NetSummaryCharges></NegotiatedRates>)
             End If
             reply.Add(shipped)
