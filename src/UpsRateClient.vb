@@ -184,11 +184,11 @@ Friend Class UpsRateClient
                 theToolkit.Buffer.Append("<UnitOfMeasurement>")
                 theToolkit.Buffer.Append("<Code>IN</Code>")
                 theToolkit.Buffer.Append("</UnitOfMeasurement>")
-                theToolkit.Buffer.Append("<Length>" & CStr(aPackage.DimensionsLengthInInches) & _
+                theToolkit.Buffer.Append("<Length>" & aPackage.DimensionsLengthInInches.ToString(CultureInfo.InvariantCulture) & _
                 "</Length>")
-                theToolkit.Buffer.Append("<Width>" & CStr(aPackage.DimensionsWidthInInches) & _
+                theToolkit.Buffer.Append("<Width>" & aPackage.DimensionsWidthInInches.ToString(CultureInfo.InvariantCulture) & _
                 "</Width>")
-                theToolkit.Buffer.Append("<Height>" & CStr(aPackage.DimensionsHeightInInches) & _
+                theToolkit.Buffer.Append("<Height>" & aPackage.DimensionsHeightInInches.ToString(CultureInfo.InvariantCulture) & _
                 "</Height>")
                 theToolkit.Buffer.Append("</Dimensions>")
             End If
@@ -199,7 +199,7 @@ Friend Class UpsRateClient
             theToolkit.Buffer.Append("</UnitOfMeasurement>")
             ' Decimal.Round rounds half to even: 12.34 becomes 12.3, 12.25 becomes 12.2 and 12.35
             ' becomes 12.4.
-            theToolkit.Buffer.Append("<Weight>" & Decimal.Round(CDec(aPackage.Weight), 1).ToString _
+            theToolkit.Buffer.Append("<Weight>" & Decimal.Round(CDec(aPackage.Weight), 1).ToString(CultureInfo.InvariantCulture) _
             & "</Weight>")
             theToolkit.Buffer.Append("</PackageWeight>")
 
@@ -229,7 +229,7 @@ Friend Class UpsRateClient
                     theToolkit.Buffer.Append("<CODAmount>")
                     ' Rounded to two places with the same half-to-even rule: 10.005 becomes 10.00
                     ' and 10.015 becomes 10.02.
-                    theToolkit.Buffer.Append("<MonetaryValue>" & Decimal.Round(CDec(aPackage.ServiceOptions.CODInformation.MonetaryValue), 2).ToString & "</MonetaryValue>")
+                    theToolkit.Buffer.Append("<MonetaryValue>" & Decimal.Round(CDec(aPackage.ServiceOptions.CODInformation.MonetaryValue), 2).ToString(CultureInfo.InvariantCulture) & "</MonetaryValue>")
                     theToolkit.Buffer.Append("<CurrencyCode>" & aPackage.ServiceOptions.CODInformation.CurrencyCode.ToString & "</CurrencyCode>")
                     theToolkit.Buffer.Append("</CODAmount>")
                     theToolkit.Buffer.Append("</COD>")
@@ -239,7 +239,7 @@ Friend Class UpsRateClient
                 If aPackage.ServiceOptions.InsuredMonetaryValue <> 0 Then
                     theToolkit.Buffer.Append("<InsuredValue>")
                     theToolkit.Buffer.Append("<CurrencyCode>" & aPackage.ServiceOptions.InsuredValueCurrencyCode.ToString & "</CurrencyCode>")
-                    theToolkit.Buffer.Append("<MonetaryValue>" & Decimal.Round(CDec(aPackage.ServiceOptions.InsuredMonetaryValue), 2).ToString & "</MonetaryValue>")
+                    theToolkit.Buffer.Append("<MonetaryValue>" & Decimal.Round(CDec(aPackage.ServiceOptions.InsuredMonetaryValue), 2).ToString(CultureInfo.InvariantCulture) & "</MonetaryValue>")
                     theToolkit.Buffer.Append("</InsuredValue>")
                 End If
                 '<DELIVERY CONFIRMATION SERVICE>
@@ -286,7 +286,7 @@ Friend Class UpsRateClient
             theToolkit.Buffer.Append("<CODFundsCode>" & CStr(theRatingRecord.ShipmentServiceOptions.CODInformation.FundType) & "</CODFundsCode>")
             theToolkit.Buffer.Append("<CODAmount>")
             theToolkit.Buffer.Append("<CurrencyCode>" & theRatingRecord.ShipmentServiceOptions.CODInformation.CurrencyCode.ToString & "</CurrencyCode>")
-            theToolkit.Buffer.Append("<MonetaryValue>" & Decimal.Round(CDec(theRatingRecord.ShipmentServiceOptions.CODInformation.MonetaryValue), 2).ToString & "</MonetaryValue>")
+            theToolkit.Buffer.Append("<MonetaryValue>" & Decimal.Round(CDec(theRatingRecord.ShipmentServiceOptions.CODInformation.MonetaryValue), 2).ToString(CultureInfo.InvariantCulture) & "</MonetaryValue>")
             theToolkit.Buffer.Append("</CODAmount>")
             theToolkit.Buffer.Append("</COD>")
         End If
@@ -426,21 +426,21 @@ Friend Class UpsRateClient
 
         ' requestOptionCode here holds the service code that RequestRate received, not "rate". It
         ' must be numeric text: "03" converts to 3 and names the matching Services member. The
-        ' conversion runs before the error check and outside the Try, so empty or non-numeric text
-        ' throws out of RequestRate instead of being reported in the response.
-        Dim theServiceIfKnown As UPSRatingService.Services = CType(Convert.ToInt32(requestOptionCode), UPSRatingService.Services)
+        ' conversion runs inside the Try, so empty or non-numeric text is reported in the response.
+        Dim theServiceIfKnown As UPSRatingService.Services
 
         If theToolkit.IsError Then
             Exit Sub
         End If
 
         ' A missing required node such as TotalCharges gives a null reference, and unparseable
-        ' text fails in CDec. Both are caught here and turned into one generic message, and the
-        ' exception details are dropped.
+        ' text fails in Decimal.Parse. Both are caught here and turned into one generic message,
+        ' and the exception details are dropped.
         Try
+            theServiceIfKnown = CType(Convert.ToInt32(requestOptionCode), UPSRatingService.Services)
             'CHECK BILLING WEIGHT      
             If theToolkit.XMLResponse.SelectNodes("//RatingServiceSelectionResponse/RatedShipment/BillingWeight/Weight").Count <> 0 Then
-                theRateResponse._billingWeight = CDec(theToolkit.XMLResponse.SelectSingleNode("//RatingServiceSelectionResponse/RatedShipment/BillingWeight/Weight").InnerText)
+                theRateResponse._billingWeight = Decimal.Parse(theToolkit.XMLResponse.SelectSingleNode("//RatingServiceSelectionResponse/RatedShipment/BillingWeight/Weight").InnerText, CultureInfo.InvariantCulture)
             End If
             If theToolkit.XMLResponse.SelectNodes("//RatingServiceSelectionResponse/RatedShipment/BillingWeight/UnitOfMeasurement/Code").Count <> 0 Then
                 theRateResponse._billingWeightUnit = theToolkit.XMLResponse.SelectSingleNode("//RatingServiceSelectionResponse/RatedShipment/BillingWeight/UnitOfMeasurement/Code").InnerText
@@ -448,7 +448,7 @@ Friend Class UpsRateClient
 
             'CHECK NEGOTIATED RATES INFORMATION
             If theToolkit.XMLResponse.SelectNodes("//RatingServiceSelectionResponse/RatedShipment/NegotiatedRates/NetSummaryCharges/GrandTotal/MonetaryValue").Count <> 0 Then
-                theRateResponse._negotiatedTotal = CDec(theToolkit.XMLResponse.SelectSingleNode("//RatingServiceSelectionResponse/RatedShipment/NegotiatedRates/NetSummaryCharges/GrandTotal/MonetaryValue").InnerText)
+                theRateResponse._negotiatedTotal = Decimal.Parse(theToolkit.XMLResponse.SelectSingleNode("//RatingServiceSelectionResponse/RatedShipment/NegotiatedRates/NetSummaryCharges/GrandTotal/MonetaryValue").InnerText, CultureInfo.InvariantCulture)
             End If
             If theToolkit.XMLResponse.SelectNodes("//RatingServiceSelectionResponse/RatedShipment/NegotiatedRates/NetSummaryCharges/GrandTotal/CurrencyCode").Count <> 0 Then
                 theRateResponse._negotiatedCurrency = theToolkit.XMLResponse.SelectSingleNode("//RatingServiceSelectionResponse/RatedShipment/NegotiatedRates/NetSummaryCharges/GrandTotal/CurrencyCode").InnerText
@@ -463,7 +463,7 @@ Friend Class UpsRateClient
             ' Set before the charge reads. If those reads fail, RequestRate rebuilds the response,
             ' so this flag does not reach the caller on error.
             theRateResponse._serviceAvailable = True
-            theRateResponse._totalCharge = CDec(ratedShipmentResponseNode.SelectSingleNode("./TotalCharges/MonetaryValue").InnerText)
+            theRateResponse._totalCharge = Decimal.Parse(ratedShipmentResponseNode.SelectSingleNode("./TotalCharges/MonetaryValue").InnerText, CultureInfo.InvariantCulture)
             theRateResponse._totalChargeCurrency = ratedShipmentResponseNode.SelectSingleNode("./TotalCharges/CurrencyCode").InnerText
 
             'RETURN DELIVERY DAY COUNT IF THERE WAS ONE
@@ -489,7 +489,7 @@ Friend Class UpsRateClient
                 theRateResponse._serviceChargeCurrency = ratedShipmentResponseNode.SelectSingleNode("./ServiceOptionsCharges/CurrencyCode").InnerText
             End If
             If ratedShipmentResponseNode.SelectNodes("./ServiceOptionsCharges/MonetaryValue").Count <> 0 Then
-                theRateResponse._serviceCharge = CDec(ratedShipmentResponseNode.SelectSingleNode("./ServiceOptionsCharges/MonetaryValue").InnerText)
+                theRateResponse._serviceCharge = Decimal.Parse(ratedShipmentResponseNode.SelectSingleNode("./ServiceOptionsCharges/MonetaryValue").InnerText, CultureInfo.InvariantCulture)
             End If
 
             'ASSIGN TRANSPORTATION CHARGE IF PRESENT
@@ -497,7 +497,7 @@ Friend Class UpsRateClient
                 theRateResponse._transportationCurrency = ratedShipmentResponseNode.SelectSingleNode("./TransportationCharges/CurrencyCode").InnerText
             End If
             If ratedShipmentResponseNode.SelectNodes("./TransportationCharges/MonetaryValue").Count <> 0 Then
-                theRateResponse._transportationCharge = CDec(ratedShipmentResponseNode.SelectSingleNode("./TransportationCharges/MonetaryValue").InnerText)
+                theRateResponse._transportationCharge = Decimal.Parse(ratedShipmentResponseNode.SelectSingleNode("./TransportationCharges/MonetaryValue").InnerText, CultureInfo.InvariantCulture)
             End If
 
             Dim aRatedPackage As RatedPackage
@@ -524,7 +524,7 @@ Friend Class UpsRateClient
                         ' loop reads it, so any later shipment-level read would have to select the
                         ' node again.
                         ratedShipmentResponseNode = ratedShipmentResponseNodes.Item(counter)
-                        aRatedPackage._totalCharge = CDec(ratedShipmentResponseNode.SelectSingleNode("./TotalCharges/MonetaryValue").InnerText)
+                        aRatedPackage._totalCharge = Decimal.Parse(ratedShipmentResponseNode.SelectSingleNode("./TotalCharges/MonetaryValue").InnerText, CultureInfo.InvariantCulture)
                         aRatedPackage._totalChargeCurrency = ratedShipmentResponseNode.SelectSingleNode("./TotalCharges/CurrencyCode").InnerText
 
                         'RETURN SERVICE CHARGE IF POPULATED
@@ -532,7 +532,7 @@ Friend Class UpsRateClient
                             aRatedPackage._serviceChargeCurrency = ratedShipmentResponseNode.SelectSingleNode("./ServiceOptionsCharges/CurrencyCode").InnerText
                         End If
                         If ratedShipmentResponseNode.SelectNodes("./ServiceOptionsCharges/MonetaryValue").Count <> 0 Then
-                            aRatedPackage._serviceCharge = CDec(ratedShipmentResponseNode.SelectSingleNode("./ServiceOptionsCharges/MonetaryValue").InnerText)
+                            aRatedPackage._serviceCharge = Decimal.Parse(ratedShipmentResponseNode.SelectSingleNode("./ServiceOptionsCharges/MonetaryValue").InnerText, CultureInfo.InvariantCulture)
                         End If
 
                         'ASSIGN TRANSPORTATION CHARGE IF PRESENT
@@ -540,11 +540,11 @@ Friend Class UpsRateClient
                             aRatedPackage._transportationCurrency = ratedShipmentResponseNode.SelectSingleNode("./TransportationCharges/CurrencyCode").InnerText
                         End If
                         If ratedShipmentResponseNode.SelectNodes("./TransportationCharges/MonetaryValue").Count <> 0 Then
-                            aRatedPackage._transportationCharge = CDec(ratedShipmentResponseNode.SelectSingleNode("./TransportationCharges/MonetaryValue").InnerText)
+                            aRatedPackage._transportationCharge = Decimal.Parse(ratedShipmentResponseNode.SelectSingleNode("./TransportationCharges/MonetaryValue").InnerText, CultureInfo.InvariantCulture)
                         End If
                         'ASSIGN Weight of Item
                         If ratedShipmentResponseNode.SelectNodes("./Weight").Count <> 0 Then
-                            aRatedPackage._weight = CDec(ratedShipmentResponseNode.SelectSingleNode("./Weight").InnerText)
+                            aRatedPackage._weight = Decimal.Parse(ratedShipmentResponseNode.SelectSingleNode("./Weight").InnerText, CultureInfo.InvariantCulture)
                         End If
                         ' UNIT OF MEASUREMENT
                         If ratedShipmentResponseNode.SelectNodes("./BillingWeight/UnitOfMeasurement/Code").Count <> 0 Then
@@ -552,7 +552,7 @@ Friend Class UpsRateClient
                         End If
                         'BILLING WEIGHT
                         If ratedShipmentResponseNode.SelectNodes("./BillingWeight/Weight").Count <> 0 Then
-                            aRatedPackage._billingWeight = CDec(ratedShipmentResponseNode.SelectSingleNode("./BillingWeight/Weight").InnerText)
+                            aRatedPackage._billingWeight = Decimal.Parse(ratedShipmentResponseNode.SelectSingleNode("./BillingWeight/Weight").InnerText, CultureInfo.InvariantCulture)
                         End If
                         ' Slots follow the document order of the RatedPackage nodes. The upper
                         ' bound is Count - 1, so 3 nodes give slots 0 to 2.
@@ -658,7 +658,7 @@ Friend Class UpsRateClient
         aRatedShipment._serviceAvailable = True
 
         'POPULATE RESPONSE INFORMATION INCLUDING TOTAL CHARGES AND CURRENCY CODE
-        aRatedShipment._totalCharge = CDec(ratedShipmentResponseNode.SelectSingleNode("./TotalCharges/MonetaryValue").InnerText)
+        aRatedShipment._totalCharge = Decimal.Parse(ratedShipmentResponseNode.SelectSingleNode("./TotalCharges/MonetaryValue").InnerText, CultureInfo.InvariantCulture)
         aRatedShipment._totalChargeCurrency = ratedShipmentResponseNode.SelectSingleNode("./TotalCharges/CurrencyCode").InnerText
 
         ' The Services member name is stored, for example "Ground" for code "03", not the code
@@ -666,7 +666,7 @@ Friend Class UpsRateClient
         aRatedShipment._serviceDescription = serviceName
         'ASSIGN BILLING WEIGHT IF PRESENT
         If ratedShipmentResponseNode.SelectNodes("./BillingWeight/Weight").Count <> 0 Then
-            aRatedShipment._billingWeight = CDec(ratedShipmentResponseNode.SelectSingleNode("./BillingWeight/Weight").InnerText)
+            aRatedShipment._billingWeight = Decimal.Parse(ratedShipmentResponseNode.SelectSingleNode("./BillingWeight/Weight").InnerText, CultureInfo.InvariantCulture)
         End If
         If ratedShipmentResponseNode.SelectNodes("./BillingWeight/UnitOfMeasurement/Code").Count <> 0 Then
             aRatedShipment._billingWeightUnit = ratedShipmentResponseNode.SelectSingleNode("./BillingWeight/UnitOfMeasurement/Code").InnerText
@@ -674,7 +674,7 @@ Friend Class UpsRateClient
 
         'ASSIGN NEGOTIATED RATE INFORMATION IF IT WAS SUBMITTED
         If ratedShipmentResponseNode.SelectNodes("./NegotiatedRates/NetSummaryCharges/GrandTotal/MonetaryValue").Count <> 0 Then
-            aRatedShipment._negotiatedTotal = CDec(ratedShipmentResponseNode.SelectSingleNode("./NegotiatedRates/NetSummaryCharges/GrandTotal/MonetaryValue").InnerText)
+            aRatedShipment._negotiatedTotal = Decimal.Parse(ratedShipmentResponseNode.SelectSingleNode("./NegotiatedRates/NetSummaryCharges/GrandTotal/MonetaryValue").InnerText, CultureInfo.InvariantCulture)
         End If
         If ratedShipmentResponseNode.SelectNodes("./NegotiatedRates/NetSummaryCharges/GrandTotal/CurrencyCode").Count <> 0 Then
             aRatedShipment._negotiatedCurrency = ratedShipmentResponseNode.SelectSingleNode("./NegotiatedRates/NetSummaryCharges/GrandTotal/CurrencyCode").InnerText
@@ -699,7 +699,7 @@ Friend Class UpsRateClient
             aRatedShipment._serviceChargeCurrency = ratedShipmentResponseNode.SelectSingleNode("./ServiceOptionsCharges/CurrencyCode").InnerText
         End If
         If ratedShipmentResponseNode.SelectNodes("./ServiceOptionsCharges/MonetaryValue").Count <> 0 Then
-            aRatedShipment._serviceCharge = CDec(ratedShipmentResponseNode.SelectSingleNode("./ServiceOptionsCharges/MonetaryValue").InnerText)
+            aRatedShipment._serviceCharge = Decimal.Parse(ratedShipmentResponseNode.SelectSingleNode("./ServiceOptionsCharges/MonetaryValue").InnerText, CultureInfo.InvariantCulture)
         End If
 
         'ASSIGN TRANSPORTATION CHARGE IF PRESENT
@@ -708,8 +708,8 @@ Friend Class UpsRateClient
             "./TransportationCharges/CurrencyCode").InnerText
         End If
         If ratedShipmentResponseNode.SelectNodes("./TransportationCharges/MonetaryValue").Count <> 0 Then
-            aRatedShipment._transportationCharge = CDec(ratedShipmentResponseNode.SelectSingleNode( _
-            "./TransportationCharges/MonetaryValue").InnerText)
+            aRatedShipment._transportationCharge = Decimal.Parse(ratedShipmentResponseNode.SelectSingleNode( _
+            "./TransportationCharges/MonetaryValue").InnerText, CultureInfo.InvariantCulture)
         End If
 
         If theRatingRecord.ConsigneeInformation.CountryCode = "US" OrElse theRatingRecord.ConsigneeInformation.CountryCode = "PR" Then
@@ -731,14 +731,14 @@ Friend Class UpsRateClient
                     aRatedPackageResponseNode = ratedPackageResponses.Item(counter)
 
                     'BUILD THE PACKAGE
-                    aRatedPackage._totalCharge = CDec(aRatedPackageResponseNode.SelectSingleNode("./TotalCharges/MonetaryValue").InnerText)
+                    aRatedPackage._totalCharge = Decimal.Parse(aRatedPackageResponseNode.SelectSingleNode("./TotalCharges/MonetaryValue").InnerText, CultureInfo.InvariantCulture)
                     aRatedPackage._totalChargeCurrency = aRatedPackageResponseNode.SelectSingleNode("./TotalCharges/CurrencyCode").InnerText
                     'RETURN SERVICE CHARGE IF POPULATED
                     If aRatedPackageResponseNode.SelectNodes("./ServiceOptionsCharges/CurrencyCode").Count <> 0 Then
                         aRatedPackage._serviceChargeCurrency = aRatedPackageResponseNode.SelectSingleNode("./ServiceOptionsCharges/CurrencyCode").InnerText
                     End If
                     If aRatedPackageResponseNode.SelectNodes("./ServiceOptionsCharges/MonetaryValue").Count <> 0 Then
-                        aRatedPackage._serviceCharge = CDec(aRatedPackageResponseNode.SelectSingleNode("./ServiceOptionsCharges/MonetaryValue").InnerText)
+                        aRatedPackage._serviceCharge = Decimal.Parse(aRatedPackageResponseNode.SelectSingleNode("./ServiceOptionsCharges/MonetaryValue").InnerText, CultureInfo.InvariantCulture)
                     End If
 
                     'ASSIGN TRANSPORTATION CHARGE IF PRESENT
@@ -747,12 +747,12 @@ Friend Class UpsRateClient
                         "./TransportationCharges/CurrencyCode").InnerText
                     End If
                     If aRatedPackageResponseNode.SelectNodes("./TransportationCharges/MonetaryValue").Count <> 0 Then
-                        aRatedPackage._transportationCharge = CDec(aRatedPackageResponseNode.SelectSingleNode( _
-                        "./TransportationCharges/MonetaryValue").InnerText)
+                        aRatedPackage._transportationCharge = Decimal.Parse(aRatedPackageResponseNode.SelectSingleNode( _
+                        "./TransportationCharges/MonetaryValue").InnerText, CultureInfo.InvariantCulture)
                     End If
                     'ASSIGN Weight of Item
                     If aRatedPackageResponseNode.SelectNodes("./Weight").Count <> 0 Then
-                        aRatedPackage._weight = CDec(aRatedPackageResponseNode.SelectSingleNode("./Weight").InnerText)
+                        aRatedPackage._weight = Decimal.Parse(aRatedPackageResponseNode.SelectSingleNode("./Weight").InnerText, CultureInfo.InvariantCulture)
                     End If
                     'ASSIGN UNITS OF MEASUREMENT
                     If aRatedPackageResponseNode.SelectNodes("./BillingWeight/UnitOfMeasurement/Code").Count <> 0 Then
@@ -760,7 +760,7 @@ Friend Class UpsRateClient
                     End If
                     ' ASSIGN Billing Weight
                     If aRatedPackageResponseNode.SelectNodes("./BillingWeight/Weight").Count <> 0 Then
-                        aRatedPackage._billingWeight = CDec(aRatedPackageResponseNode.SelectSingleNode("./BillingWeight/Weight").InnerText)
+                        aRatedPackage._billingWeight = Decimal.Parse(aRatedPackageResponseNode.SelectSingleNode("./BillingWeight/Weight").InnerText, CultureInfo.InvariantCulture)
                     End If
                     'CREATE INDEX POSITIONS IN PACKAGE ARRAY FOR ALL PACKAGES
                     aRatedShipment._ratedPackages(counter) = aRatedPackage

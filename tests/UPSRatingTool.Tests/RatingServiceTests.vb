@@ -114,6 +114,31 @@ Public Class RatingServiceTests
     End Sub
 
     <Fact>
+    Public Sub AmountsAreWrittenAndReadWithPointDecimalsUnderACommaCulture()
+        Dim record As RatingRecord = DomesticRecord()
+        Dim boxed As Package = record.GetPackageFromShipment(0)
+        boxed.DimensionsLengthInInches = 20.5
+        record.UpdatePackageInShipment(0, boxed)
+        Dim culture As Globalization.CultureInfo = Globalization.CultureInfo.CurrentCulture
+        Try
+            Globalization.CultureInfo.CurrentCulture = New Globalization.CultureInfo("de-DE")
+            Dim service As UPSRatingService = UnlockedService()
+            Dim rate As RateResponse = service.RequestRate(Credentials(), record, UPSRatingService.Services.Ground)
+            Assert.True(rate.TransactionSuccessful, rate.TransactionErrorMessage)
+            Assert.Contains("<Length>20.5</Length>", rate.RequestXMLDoc)
+            Assert.Contains("<Weight>12.3</Weight>", rate.RequestXMLDoc)
+            Assert.Equal(53.3, rate.TotalCharge, 2)
+            Assert.Equal(13.0, rate.RatedPackages(1).BillingWeight)
+
+            Dim ground As RatedShipment = service.RequestRateShop(Credentials(), record)(UPSRatingService.Services.Ground)
+            Assert.Equal(53.3, ground.TotalCharge, 2)
+            Assert.Equal(13.0, ground.RatedPackages(1).BillingWeight)
+        Finally
+            Globalization.CultureInfo.CurrentCulture = culture
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub MarkupIsEscapedOnceAndTheCallersObjectsKeepTheirValues()
         Dim record As RatingRecord = DomesticRecord()
         record.ConsigneeInformation.City = "A & <B"
