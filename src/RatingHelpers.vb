@@ -191,9 +191,9 @@ Module RatingHelpers
                     proxy.Credentials = credentials
                     request.Proxy = proxy
                 End If
-                Dim reader As New StreamReader(request.GetResponse().GetResponseStream())
-                transaction.XMLResponse.LoadXml(reader.ReadToEnd())
-                reader.Close()
+                Using response As WebResponse = request.GetResponse(), reader As New StreamReader(response.GetResponseStream())
+                    transaction.XMLResponse.LoadXml(reader.ReadToEnd())
+                End Using
             Catch ex As Exception
                 transaction.IsError = True
                 transaction.TransactionErrorMessage = "ERROR COMMUNICATING WITH USPS"
@@ -239,9 +239,9 @@ Module RatingHelpers
                 writer.Write(transaction.Buffer.ToString())
                 ' Closing flushes and ends the body, so it has to come before GetResponse.
                 writer.Close()
-                Dim reader As New StreamReader(request.GetResponse().GetResponseStream())
-                transaction.XMLResponse.LoadXml(reader.ReadToEnd())
-                reader.Close()
+                Using response As WebResponse = request.GetResponse(), reader As New StreamReader(response.GetResponseStream())
+                    transaction.XMLResponse.LoadXml(reader.ReadToEnd())
+                End Using
             Catch ex As Exception
                 transaction.IsError = True
                 transaction.TransactionErrorMessage = "ERROR COMMUNICATING WITH UPS"
@@ -281,9 +281,9 @@ Module RatingHelpers
                 writer = New StreamWriter(request.GetRequestStream())
                 writer.Write(transaction.Buffer.ToString())
                 writer.Close()
-                Dim reader As New StreamReader(request.GetResponse().GetResponseStream())
-                transaction.XMLResponse.LoadXml(reader.ReadToEnd())
-                reader.Close()
+                Using response As WebResponse = request.GetResponse(), reader As New StreamReader(response.GetResponseStream())
+                    transaction.XMLResponse.LoadXml(reader.ReadToEnd())
+                End Using
             Catch ex As Exception
                 transaction.IsError = True
                 transaction.TransactionErrorMessage = "ERROR COMMUNICATING WITH DHL"
@@ -313,11 +313,11 @@ Module RatingHelpers
         If IsNothing(value) Then
             Return ""
         End If
-        value = value.Replace("&amp;", "&")
         value = value.Replace("&lt;", "<")
         value = value.Replace("&gt;", ">")
         value = value.Replace("&apos;", "'")
         value = value.Replace("&quot;", """")
+        value = value.Replace("&amp;", "&")
         Return value
     End Function
 
