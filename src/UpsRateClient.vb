@@ -342,16 +342,14 @@ Friend Class UpsRateClient
 #Region " PUBLIC METHODS "
 
     ''' <summary>
-    ''' Rates one service. requestOption is the service code, such as "03", not a request option.
-    ''' theDLL is unlocked before any validation runs.
+    ''' Rates one service. serviceCode is a UPS service code such as "03". theDLL is unlocked
+    ''' before any validation runs.
     ''' </summary>
-    Public Function RequestRate(ByVal theCredentialSet As UpsLicense, ByVal theRatingRecord As RatingRecord, ByVal requestOption As String, ByVal theDLL As ToolLicense) As RateResponse
+    Public Function RequestRate(ByVal theCredentialSet As UpsLicense, ByVal theRatingRecord As RatingRecord, ByVal serviceCode As String, ByVal theDLL As ToolLicense) As RateResponse
 
         Dim theRateResponse As RateResponse = Nothing
         Dim ubrToolkit As New TransactionResult
-        ' This value is written as <RequestOption>. The caller's requestOption argument goes into
-        ' the serviceCode slot and becomes <Service><Code>, so it must be a service code such as
-        ' "03", not "rate" or "shop".
+        ' This value is written as <RequestOption>, and serviceCode becomes <Service><Code>.
         Dim theRequestOption As String = "rate"
 
         'UNLOCK THE DLL IF IT IS NOT ALREADY
@@ -383,7 +381,7 @@ Friend Class UpsRateClient
             theRateResponse = New RateResponse()
 
             'BUILD THE XML REQUEST DOCUMENT
-            BuildRateRequestXMLString(theRatingRecord, theCredentialSet, ubrToolkit, requestOption, theRequestOption)
+            BuildRateRequestXMLString(theRatingRecord, theCredentialSet, ubrToolkit, serviceCode, theRequestOption)
 
             'SEND THE DOCUMENT TO UPS AND GET A RESPONSE
             RatingHelpers.PostUpsRequest(ubrToolkit, RateURL())
@@ -392,7 +390,7 @@ Friend Class UpsRateClient
             AssignResponseStatus(ubrToolkit, theRateResponse._warningMessage)
 
             'EXTRACT RESPONSE
-            Me.ExtractRateResponse(theRateResponse, requestOption, ubrToolkit, theRatingRecord)
+            Me.ExtractRateResponse(theRateResponse, serviceCode, ubrToolkit, theRatingRecord)
         End If
 
         ' IsError can come from the checks above, from a non-success status in
@@ -416,17 +414,17 @@ Friend Class UpsRateClient
     ''' POPULATES A RATE RESPONSE WITH ALL INFORMATION PASSED BACK FROM UPS DURING RATE REQUEST
     ''' </summary>
     ''' <param name="theRateResponse"></param>
-    ''' <param name="requestOptionCode"></param>
+    ''' <param name="serviceCode"></param>
     ''' <param name="theToolkit"></param>
     ''' <remarks></remarks>
-    Private Sub ExtractRateResponse(ByVal theRateResponse As RateResponse, ByRef requestOptionCode As String, ByVal theToolkit As TransactionResult, ByVal theRatingRecord As RatingRecord)
+    Private Sub ExtractRateResponse(ByVal theRateResponse As RateResponse, ByRef serviceCode As String, ByVal theToolkit As TransactionResult, ByVal theRatingRecord As RatingRecord)
 
         Dim ratedShipmentResponseNode As XmlNode
         Dim ratedShipmentResponseNodes As XmlNodeList
 
-        ' requestOptionCode here holds the service code that RequestRate received, not "rate". It
-        ' must be numeric text: "03" converts to 3 and names the matching Services member. The
-        ' conversion runs inside the Try, so empty or non-numeric text is reported in the response.
+        ' serviceCode must be numeric text: "03" converts to 3 and names the matching Services
+        ' member. The conversion runs inside the Try, so empty or non-numeric text is reported in
+        ' the response.
         Dim theServiceIfKnown As UPSRatingService.Services
 
         If theToolkit.IsError Then
@@ -437,7 +435,7 @@ Friend Class UpsRateClient
         ' text fails in Decimal.Parse. Both are caught here and turned into one generic message,
         ' and the exception details are dropped.
         Try
-            theServiceIfKnown = CType(Convert.ToInt32(requestOptionCode), UPSRatingService.Services)
+            theServiceIfKnown = CType(Convert.ToInt32(serviceCode), UPSRatingService.Services)
             'CHECK BILLING WEIGHT      
             If theToolkit.XMLResponse.SelectNodes("//RatingServiceSelectionResponse/RatedShipment/BillingWeight/Weight").Count <> 0 Then
                 theRateResponse._billingWeight = Decimal.Parse(theToolkit.XMLResponse.SelectSingleNode("//RatingServiceSelectionResponse/RatedShipment/BillingWeight/Weight").InnerText, CultureInfo.InvariantCulture)
