@@ -225,7 +225,7 @@ Friend Class UpsRateClient
                 If aPackage.ServiceOptions.CODInformation.ActivationFlag Then
                     theToolkit.Buffer.Append("<COD>")
                     theToolkit.Buffer.Append("<CODFundsCode>" & CStr(aPackage.ServiceOptions.CODInformation.FundType) & "</CODFundsCode>")
-                    theToolkit.Buffer.Append("<CODCode>3</CODCode>")
+                    theToolkit.Buffer.Append("<CODCode>" & aPackage.ServiceOptions.CODInformation.CODCode & "</CODCode>")
                     theToolkit.Buffer.Append("<CODAmount>")
                     ' Rounded to two places with the same half-to-even rule: 10.005 becomes 10.00
                     ' and 10.015 becomes 10.02.
@@ -282,7 +282,7 @@ Friend Class UpsRateClient
         '<COD>
         If theRatingRecord.ShipmentServiceOptions.CODInformation.ActivationFlag Then
             theToolkit.Buffer.Append("<COD>")
-            theToolkit.Buffer.Append("<CODCode>3</CODCode>")
+            theToolkit.Buffer.Append("<CODCode>" & theRatingRecord.ShipmentServiceOptions.CODInformation.CODCode & "</CODCode>")
             theToolkit.Buffer.Append("<CODFundsCode>" & CStr(theRatingRecord.ShipmentServiceOptions.CODInformation.FundType) & "</CODFundsCode>")
             theToolkit.Buffer.Append("<CODAmount>")
             theToolkit.Buffer.Append("<CurrencyCode>" & theRatingRecord.ShipmentServiceOptions.CODInformation.CurrencyCode.ToString & "</CurrencyCode>")
