@@ -114,7 +114,7 @@ Imports UPSRatingTool.UPSRatingService
 
     Public Property Weight() As Double
         Get
-            Return CDec(Me.m_WeightInLbs)
+            Return Me.m_WeightInLbs
         End Get
         Set(ByVal Value As Double)
             If IsNothing(Value) OrElse Value < 0 Then
@@ -127,39 +127,39 @@ Imports UPSRatingTool.UPSRatingService
 
     Public Property DimensionsLengthInInches() As Double
         Get
-            Return CDec(m_Length)
+            Return m_Length
         End Get
         Set(ByVal Value As Double)
             If IsNothing(Value) OrElse Value < 0 Then
                 Me.m_Length = 0
             Else
-                Me.m_Length = CDec(Decimal.Round(CDec(Value), 2))
+                Me.m_Length = Decimal.Round(CDec(Value), 2)
             End If
         End Set
     End Property
 
     Public Property DimensionsWidthInInches() As Double
         Get
-            Return CDec(m_Width)
+            Return m_Width
         End Get
         Set(ByVal Value As Double)
             If IsNothing(Value) OrElse Value < 0 Then
                 Me.m_Width = 0
             Else
-                Me.m_Width = CDec(Decimal.Round(CDec(Value), 2))
+                Me.m_Width = Decimal.Round(CDec(Value), 2)
             End If
         End Set
     End Property
 
     Public Property DimensionsHeightInInches() As Double
         Get
-            Return CDec(m_Height)
+            Return m_Height
         End Get
         Set(ByVal Value As Double)
             If IsNothing(Value) OrElse Value < 0 Then
                 Me.m_Height = 0
             Else
-                Me.m_Height = CDec(Decimal.Round(CDec(Value), 2))
+                Me.m_Height = Decimal.Round(CDec(Value), 2)
             End If
         End Set
     End Property

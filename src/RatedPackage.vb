@@ -21,13 +21,13 @@
 
     Public ReadOnly Property BillingWeight() As Double
         Get
-            Return CDec(_billingWeight)
+            Return _billingWeight
         End Get
     End Property
 
     Public ReadOnly Property Weight() As Double
         Get
-            Return CDec(_weight)
+            Return _weight
         End Get
     End Property
 
@@ -39,7 +39,7 @@
 
     Public ReadOnly Property TransportationCharge() As Double
         Get
-            Return CDec(_transportationCharge)
+            Return _transportationCharge
         End Get
     End Property
 
@@ -51,13 +51,13 @@
 
     Public ReadOnly Property TotalCharge() As Double
         Get
-            Return CDec(_totalCharge)
+            Return _totalCharge
         End Get
     End Property
 
     Public ReadOnly Property ServiceCharge() As Double
         Get
-            Return CDec(_serviceCharge)
+            Return _serviceCharge
         End Get
     End Property
 

@@ -28,7 +28,7 @@
 
     Public ReadOnly Property NegotiatedRatesTotalCharge() As Double
         Get
-            Return CDec(_negotiatedTotal)
+            Return _negotiatedTotal
         End Get
     End Property
 
@@ -40,7 +40,7 @@
 
     Public ReadOnly Property BillingWeight() As Double
         Get
-            Return CDec(_billingWeight)
+            Return _billingWeight
         End Get
     End Property
 
@@ -58,7 +58,7 @@
 
     Public ReadOnly Property TransportationCharge() As Double
         Get
-            Return CDec(_transportationCharge)
+            Return _transportationCharge
         End Get
     End Property
 
@@ -88,13 +88,13 @@
 
     Public ReadOnly Property TotalCharge() As Double
         Get
-            Return CDec(_totalCharge)
+            Return _totalCharge
         End Get
     End Property
 
     Public ReadOnly Property ServiceCharge() As Double
         Get
-            Return CDec(_serviceCharge)
+            Return _serviceCharge
         End Get
     End Property
 

@@ -27,7 +27,6 @@ Module RatingHelpers
     ''' </summary>
     Private Const EmailPattern As String = "[A-Z0-9._%-]+@[A-Z0-9._%-]+\.[A-Z]{2,4}"          ' email variable (for validation)
     Private Const Zip10Pattern As String = "^(\d{10})(?x)$"
-    Private mRegex As Regex
 
     ''' <summary>
     ''' Shared by every request routine below. A change applies to the next request made.
